@@ -10,7 +10,7 @@ Public Class AppSettings
     Private CompanyName As String
     Public RegHive As RegistryHive
 
-    Public Sub SaveLoadFormSettings(ByRef refControls As Form.ControlCollection, Optional mode As String = "save", Optional savedropdowns As Boolean = False)
+    Public Sub SaveLoadFormSettings(ByRef refControls As Control.ControlCollection, Optional mode As String = "save", Optional savedropdowns As Boolean = False)
 
         For Each ctrl As Control In refControls
 

@@ -36,7 +36,7 @@ Partial Class BannerSettings
         Me.ServiceTimer = New System.Windows.Forms.Timer(Me.components)
         Me.ManageLicensesLink = New System.Windows.Forms.LinkLabel()
         Me.SiteLink = New System.Windows.Forms.LinkLabel()
-        Me.svc = New System.ServiceProcess.ServiceController()
+        Me.svc = New System.ServiceProcess.ServiceController("GalderoBannerInterface")
         Me.ErrorEmailerSettings = New System.Windows.Forms.Button()
         Me.TextFileImportConfiguredLabel = New System.Windows.Forms.Label()
         Me.FaceImportConfiguredLabel = New System.Windows.Forms.Label()
@@ -161,10 +161,6 @@ Partial Class BannerSettings
         Me.SiteLink.TabStop = True
         Me.SiteLink.Tag = "http://productsite.example"
         Me.SiteLink.Text = "productsite.example"
-        '
-        'svc
-        '
-        Me.svc.ServiceName = "GalderoBannerInterface"
         '
         'ErrorEmailerSettings
         '
