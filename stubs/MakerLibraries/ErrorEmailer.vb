@@ -5,8 +5,7 @@ Namespace Error_Emailer
     Public Class ErrorEmailer
         Inherits Form
 
-        Private ReadOnly Settings As New SettingsDic("ErrorEmailer.xml", Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData),
-                                                                                  "Galdero Tech\Banner Interface"), False)
+        Private ReadOnly Settings As SettingsDic = StandInSettings.Open("ErrorEmailer.xml")
         Private ReadOnly MailServerTextBox As New TextBox With {.Location = New Point(96, 8), .Size = New Size(320, 20), .Name = "MailServerTextBox"}
         Private ReadOnly RecipientTextBox As New TextBox With {.Location = New Point(96, 36), .Size = New Size(320, 20), .Name = "RecipientTextBox"}
         Private WithEvents SaveButton As New Button With {.Text = "Save", .Location = New Point(341, 64), .Name = "SaveButton"}

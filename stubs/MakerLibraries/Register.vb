@@ -11,8 +11,7 @@ Namespace Register
 
         Public GalderoLicense As New GalderoLicense
 
-        Private ReadOnly Settings As New SettingsDic("Licenses.xml", Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData),
-                                                                              "Galdero Tech\Banner Interface"), False)
+        Private ReadOnly Settings As SettingsDic = StandInSettings.Open("Licenses.xml")
         Private ReadOnly LicenseTextBox As New TextBox With {.Multiline = True, .Location = New Point(8, 8), .Size = New Size(420, 200),
                                                              .ScrollBars = ScrollBars.Vertical, .Name = "LicenseTextBox"}
         Private WithEvents OKButton As New Button With {.Text = "OK", .Location = New Point(353, 216), .Name = "OKButton"}

@@ -9,8 +9,7 @@ Namespace Galdero_Text_File_Import_for_AMAG
 
         Public DefaultProfile As String
 
-        Private ReadOnly Settings As New SettingsDic("TextFileImport.xml", Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData),
-                                                                                    "Galdero Tech\Banner Interface"), False)
+        Private ReadOnly Settings As SettingsDic = StandInSettings.Open("TextFileImport.xml")
         Private ReadOnly ProfileTextBox As New TextBox With {.Location = New Point(96, 8), .Size = New Size(320, 20), .Name = "ProfileTextBox"}
         Private ReadOnly FileTextBox As New TextBox With {.Location = New Point(96, 36), .Size = New Size(320, 20), .Name = "FileTextBox"}
         Private WithEvents SaveButton As New Button With {.Text = "Save", .Location = New Point(341, 64), .Name = "SaveButton"}

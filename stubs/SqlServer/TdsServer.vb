@@ -231,7 +231,7 @@ Public Class TdsServer
     ''' Outside string literals: FMTONLY dropped, 0x literals as X'', "select scope_identity()"
     ''' after an insert as a statement of its own, and "top N" as "limit N".
     ''' </summary>
-    Public Shared Function Translate(Sql As String) As String
+    Private Shared Function Translate(Sql As String) As String
         Dim Limit = ""
         Dim Parts = Regex.Split(Sql, "('(?:[^']|'')*')")
         For I = 0 To Parts.Length - 1 Step 2
