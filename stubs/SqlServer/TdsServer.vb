@@ -90,7 +90,8 @@ Public Class TdsServer
             Dim Header = ReadExactly(Stream, 8)
             If Header Is Nothing Then Return Nothing
             Type = Header(0)
-            Message.Write(ReadExactly(Stream, (Header(2) * 256 + Header(3)) - 8), 0, (Header(2) * 256 + Header(3)) - 8)
+            Dim Length = Header(2) * 256 + Header(3) - 8
+            Message.Write(ReadExactly(Stream, Length), 0, Length)
             If (Header(1) And 1) = 1 Then Return Message.ToArray
         Loop
     End Function
