@@ -308,6 +308,13 @@ Public Class ImporterTests
 
             S.Importer.Timeout = 1
             S.Run(S.NewImport("Lovelace", "71"))
+            ' A refused import stays Fatal_Error while a card that is never found times out.
+            Dim Fatal = S.Run(S.NewImport("", "73"))
+            Dim Unknown = S.NewImport("Card", "999")
+            Unknown.Fields("FirstName") = "No"
+            Unknown.RecordRequest = DataImporterClass.RecordRequests.MakeInactive
+            Assert.Equal(Status.Timeout, S.Run(Unknown).Status)
+            Assert.Equal(Status.Fatal_Error, Fatal.Status)
             ' With the import service stopped, a queued import waits until it times out.
             S.Rows("drop trigger DataImportQueued")
             Dim Waiting = S.NewImport("Lovelace", "72")

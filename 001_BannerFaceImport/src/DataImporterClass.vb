@@ -774,9 +774,8 @@ Public Class DataImporterClass
                                 End If
 
                                 ' Measured from LastActivityDate, which each step refreshes.
-                                ' Fatal_Error is not excluded, so such an import is relabelled
-                                ' Timeout once idle longer than Timeout.
-                                If Import.Status <> ImportStatus.Complete AndAlso Import.Status <> ImportStatus.Timeout AndAlso
+                                ' Complete, Fatal_Error and Timeout are end states and keep their status.
+                                If Import.Status <> ImportStatus.Complete AndAlso Import.Status <> ImportStatus.Timeout AndAlso Import.Status <> ImportStatus.Fatal_Error AndAlso
                                         DateDiff(DateInterval.Second, Import.LastActivityDate, Now) > Timeout Then
                                     Import.Status = ImportStatus.Timeout
 
@@ -976,11 +975,11 @@ Public Class DataImporterClass
                 Import.CompanyID = DR("CompanyID")
                 Import.CardNumber = DR("CardNumber")
                 Import.CustomerCodeNumber = DR("CustomerCodeNumber")
+                Import.LastActivityDate = Now
             End If
         End Using
 
         Log_("CardID: " & Import.CardID, Import)
-        Import.LastActivityDate = Now
     End Sub
 
     ''' <summary>
