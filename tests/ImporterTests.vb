@@ -218,6 +218,7 @@ Public Class ImporterTests
 
         Using S As New StandIn
             S.Rows("insert into CardPersonalDataTitleTable (CompanyID, PersonalDataID, Mandatory) values (5, 0, 1), (5, 1, 1), (5, 2, 1), (7, 3, 1), (7, 0, 0)")
+            S.Rows("insert into VisitorPersonalDataTitleTable (CompanyID, PersonalDataID, Mandatory) values (9, 3, 1)")
             Dim Stored = S.NewImport("Lovelace", "50")
             Stored.Fields("CompanyID") = "5"
             Stored.Fields("PersonalData1") = "stored"
@@ -235,6 +236,11 @@ Public Class ImporterTests
             ' A new card has no company yet: the first company's list is used.
             Dim Unknown = S.Run(S.NewImport("Hopper", "51"))
             Assert.Equal({"PersonalData1", "PersonalData2", "PersonalData3"}, Unknown.Fields.Keys.Where(Function(k) k.StartsWith("PersonalData")))
+            ' A new visitor gets the first company's visitor list.
+            Dim Guest = S.NewImport("Guest", "52")
+            Guest.Visitor = True
+            Assert.Equal(Status.Complete, S.Run(Guest).Status)
+            Assert.Equal(" ", Guest.Fields("PersonalData4"))
         End Using
     End Sub
 
@@ -300,11 +306,13 @@ Public Class ImporterTests
                             End Using
                             Return Queued
                         End Function
-            Dim Processed = Queue("Lovelace", "69")
-            S.Importer.GetImportStatus(Processed)
-            Assert.Equal(1, Processed.RecordStatus)
+            ' With one pooled connection, the refused import's check must give it back.
+            Dim OneConnection As New DataImporterClass With {.Server = S.Importer.Server & ";Max Pool Size=1"}
             Dim Refused = Queue("", "70")
-            Assert.Equal("A new cardholder needs a last name", Assert.Throws(Of Exception)(Sub() S.Importer.GetImportStatus(Refused)).Message)
+            Assert.Equal("A new cardholder needs a last name", Assert.Throws(Of Exception)(Sub() OneConnection.GetImportStatus(Refused)).Message)
+            Dim Processed = Queue("Lovelace", "69")
+            OneConnection.GetImportStatus(Processed)
+            Assert.Equal(1, Processed.RecordStatus)
 
             S.Importer.Timeout = 1
             S.Run(S.NewImport("Lovelace", "71"))

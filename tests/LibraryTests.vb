@@ -139,7 +139,7 @@ Public Class ImportSqlTests
     End Sub
 
     <Fact>
-    Public Sub AVisitorWithAFaceLeavesRecordStatusToTheWorker()
+    Public Sub AVisitorWithAFaceOrASignatureLeavesRecordStatusToTheWorker()
         Dim Importer As New DataImporterClass
         Dim Import = Importer.CreateImport
         Import.Visitor = True
@@ -149,6 +149,9 @@ Public Class ImportSqlTests
         Assert.StartsWith("insert into VisitorDataImportTable (", Sql)
         Assert.DoesNotContain("RecordStatus", Sql)
         Assert.Contains(",1" & NL & ",0" & NL & ") select", Sql)
+        Import.Face = Nothing
+        Import.Signature = {3}
+        Assert.DoesNotContain("RecordStatus", Importer.ConvertImportToSQL(Import))
     End Sub
 
     <Fact>
@@ -156,6 +159,19 @@ Public Class ImportSqlTests
         Dim Importer As New DataImporterClass
         Assert.Equal("a" & NL & "..." & NL & "b" & NL, Importer.ConvertListOfStringToString(New List(Of String) From {"a", "b"}))
         Assert.Equal("a" & NL, Importer.ConvertListOfStringToString(New List(Of String) From {"a"}))
+    End Sub
+
+End Class
+
+Public Class ListViewHelperTests
+
+    <Fact>
+    Public Sub ASubItemSearchSkipsRowsWithoutThatColumn()
+        Dim Lv As New ListView
+        Lv.Items.Add("short")
+        Lv.Items.Add("long").SubItems.Add("match")
+        Assert.Equal(1, ListViewHelper.FindListViewSubItemLike(Lv, 0, 1, "mat*"))
+        Assert.Equal(-1, ListViewHelper.FindListViewSubItemLike(Lv, 0, 1, "none"))
     End Sub
 
 End Class
@@ -172,6 +188,7 @@ Public Class FileAndXmlTests
 
         Dim Found = New RecursiveFileList(Root, "*.txt").ReturnFiles.Cast(Of String).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f)
         Assert.Equal({"a.txt", "c.txt"}, Found)
+        Assert.Equal(3, New RecursiveFileList(Root).ReturnFiles.Count)
         Assert.Empty(New RecursiveFileList().ReturnFiles)
     End Sub
 

@@ -159,7 +159,7 @@ Public Class AppSettings
         Dim savesettings As Hashtable = CType(Me.localAppSettings.Clone(), Hashtable)
 
         For Each k In Me.localAppSettings.Keys
-            Select Case Type.GetTypeCode(Me.localAppSettings(k).GetType)
+            Select Case Type.GetTypeCode(Me.localAppSettings(k)?.GetType)
                 Case TypeCode.Object
                     Dim ms As MemoryStream = New MemoryStream
                     formatter.Serialize(ms, Me.localAppSettings(k))

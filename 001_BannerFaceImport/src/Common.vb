@@ -14,7 +14,7 @@ Module Common
 
     ''' <summary>
     ''' RegRead copies every value of the key into ht; a missing key leaves ht as it is. RegSave
-    ''' writes every entry of ht to the key, creating it.
+    ''' writes every entry of ht to the key, creating it; an entry of Nothing removes its value.
     ''' </summary>
     Public Sub RegKeyToHashTable(ht As Hashtable, Hive As RegistryHive, Key As String, Mode As RegKeyToHashTableMode)
         Using BaseKey As RegistryKey = RegistryKey.OpenBaseKey(Hive, RegistryView.Default)
@@ -28,7 +28,11 @@ Module Common
             Else
                 Using RegKey As RegistryKey = BaseKey.CreateSubKey(Key)
                     For Each k In ht.Keys
-                        RegKey.SetValue(CStr(k), ht(k))
+                        If ht(k) Is Nothing Then
+                            RegKey.DeleteValue(CStr(k), False)
+                        Else
+                            RegKey.SetValue(CStr(k), ht(k))
+                        End If
                     Next
                 End Using
             End If

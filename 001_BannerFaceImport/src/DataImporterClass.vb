@@ -329,7 +329,7 @@ Public Class DataImporterClass
                 ' same way, so the two must stay in step.
                 MandatoryCardHolderPDF(DR("CompanyID")).Add("PersonalData" & DR("PersonalDataID") + 1)
 
-                ' Kept in first-seen order; FillInMandatoryPDF falls back to CompanyIDs(0).
+                ' Kept in first-seen order; FillInMandatoryPDF falls back to the first with a list.
                 If Not CompanyIDs.Contains(DR("CompanyID")) Then
                     CompanyIDs.Add(DR("CompanyID"))
                 End If
@@ -370,7 +370,7 @@ Public Class DataImporterClass
 
     ''' <summary>
     ''' When the import's company has no mandatory list, the list of the first company seen during
-    ''' detection is used.
+    ''' detection that has one is used.
     ''' </summary>
     Private Sub FillInMandatoryPDF(Import As DataImport)
         Dim PDFList As New List(Of String)
@@ -379,7 +379,7 @@ Public Class DataImporterClass
             If MandatoryVisitorPDF.ContainsKey(Import.CompanyID) Then
                 PDFList = MandatoryVisitorPDF(Import.CompanyID)
             ElseIf MandatoryVisitorPDF.Count Then
-                PDFList = MandatoryVisitorPDF(CompanyIDs(0))
+                PDFList = MandatoryVisitorPDF(CompanyIDs.First(Function(ID) MandatoryVisitorPDF.ContainsKey(ID)))
             End If
         Else
             If MandatoryCardHolderPDF.ContainsKey(Import.CompanyID) Then
@@ -501,7 +501,7 @@ Public Class DataImporterClass
                                         ' ClearImportsThread later uses it to delete the matching
                                         ' rows in all three tables.
                                         Import.RecordCount = CInt(CommandImport.ExecuteScalar)
-                                        ' When a face is present, ConvertImportToSQL leaves
+                                        ' When a face or signature is present, ConvertImportToSQL leaves
                                         ' RecordStatus out of the insert. The image rows are added
                                         ' first, and the update below then writes RecordStatus =
                                         ' 0, so that column is only written after the images are
@@ -1045,9 +1045,9 @@ Public Class DataImporterClass
         sb.AppendLine(",ImportNow")
         sb.AppendLine(",RecordRequest")
 
-        ' RecordStatus is sent only without a face. With a face, the worker sets it after the
-        ' image rows exist.
-        If Import.Face Is Nothing Then
+        ' RecordStatus is sent only without a face or signature. With either, the worker sets it
+        ' after the image rows exist.
+        If Import.Face Is Nothing AndAlso Import.Signature Is Nothing Then
             sb.AppendLine(",RecordStatus")
         End If
 
@@ -1060,7 +1060,7 @@ Public Class DataImporterClass
         sb.AppendLine(",1") 'ImportNow
         sb.AppendLine("," & CInt(Import.RecordRequest))
 
-        If Import.Face Is Nothing Then
+        If Import.Face Is Nothing AndAlso Import.Signature Is Nothing Then
             sb.AppendLine(",0") 'RecordStatus
         End If
 
@@ -1121,14 +1121,14 @@ Public Class DataImporterClass
             End Select
         Loop
 
+        If CleanupImportCnx Then
+            ImportCnx.Close()
+        End If
+
         If Import.RecordStatus = 0 Then
             Throw New Exception(Import.RecordStatusMessage)
         ElseIf Import.RecordStatus <> 1 Then
             Throw New Exception(Import.RecordStatusMessage)
-        End If
-
-        If CleanupImportCnx Then
-            ImportCnx.Close()
         End If
     End Sub
 

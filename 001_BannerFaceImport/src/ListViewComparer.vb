@@ -43,7 +43,7 @@ Friend Class ListViewComparer
             ' number against text or an empty cell falls through to the date check, then to plain
             ' string order.
             If IsNumeric(string_x) And IsNumeric(string_y) Then
-                Return Val(string_x).CompareTo(Val(string_y))
+                Return CDbl(string_x).CompareTo(CDbl(string_y))
             ElseIf IsDate(string_x) And IsDate(string_y) Then
                 Return Date.Parse(string_x).CompareTo(Date.Parse(string_y))
             Else
@@ -52,7 +52,7 @@ Friend Class ListViewComparer
         Else
             ' Descending swaps the arguments rather than negating the ascending result.
             If IsNumeric(string_x) And IsNumeric(string_y) Then
-                Return Val(string_y).CompareTo(Val(string_x))
+                Return CDbl(string_y).CompareTo(CDbl(string_x))
             ElseIf IsDate(string_x) And IsDate(string_y) Then
                 Return Date.Parse(string_y).CompareTo(Date.Parse(string_x))
             Else

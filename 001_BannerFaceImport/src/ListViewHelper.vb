@@ -3,9 +3,9 @@ Imports System.Windows.Forms
 
 Module ListViewHelper
     ''' <summary>
-    ''' LVM_FIRST (&amp;H1000) plus 5 is the find-item message.
+    ''' LVM_FIRST (&amp;H1000) plus 13 is the find-item message.
     ''' </summary>
-    Private Const LVM_FINDITEM As Integer = &H1000 + 5
+    Private Const LVM_FINDITEM As Integer = &H1000 + 13
     <StructLayout(LayoutKind.Sequential)> _
     Public Structure LVFINDINFO
         Public flags As Integer
@@ -36,7 +36,7 @@ Module ListViewHelper
             If col = 0 Then
                 If lv.Items.Item(i).Text Like find Then Return i
             Else
-                If lv.Items.Item(i).SubItems(col).Text Like find Then Return i
+                If col < lv.Items.Item(i).SubItems.Count AndAlso lv.Items.Item(i).SubItems(col).Text Like find Then Return i
             End If
         Next
         Return -1

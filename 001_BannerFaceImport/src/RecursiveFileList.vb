@@ -26,7 +26,7 @@ Public Class RecursiveFileList
 
     End Sub
 
-    Public Sub New(Optional dir As String = "", Optional pattern As String = "")
+    Public Sub New(Optional dir As String = "", Optional pattern As String = "*")
         Me.ReturnFiles = New ArrayList()
 
         If dir <> "" Then

@@ -10,12 +10,16 @@ Public Class BannerSettings
 
     ''' <summary>
     ''' Opens the settings endpoint so the service can call back into this app. It runs on a
-    ''' thread-pool thread, so Load does not wait for Open.
+    ''' thread-pool thread, so Load does not wait for Open. A failure is logged in red.
     ''' </summary>
     Private Sub IPCServiceHostWorker()
-        IPCServiceHost = New ServiceHost(GetType(IPCSettings))
-        IPCServiceHost.AddServiceEndpoint(GetType(ISettingsContract), IPCBinding, IPCSettingsEndpointAddress.Uri)
-        IPCServiceHost.Open()
+        Try
+            IPCServiceHost = New ServiceHost(GetType(IPCSettings))
+            IPCServiceHost.AddServiceEndpoint(GetType(ISettingsContract), IPCBinding, IPCSettingsEndpointAddress.Uri)
+            IPCServiceHost.Open()
+        Catch ex As Exception
+            Log(ex.Message, True)
+        End Try
     End Sub
 
     Private Loaded As Boolean
@@ -156,15 +160,18 @@ Public Class BannerSettings
     End Sub
 
     ''' <summary>
-    ''' Makes up to two attempts, each on a new channel. Each failure is logged in red. After two
-    ''' failures it gives up with no further notice.
+    ''' Makes up to two attempts, each on a new channel, which is closed after the call or aborted
+    ''' when it fails. Each failure is logged in red. After two failures it gives up with no further
+    ''' notice.
     ''' </summary>
     Private Sub ServiceChannelLoadSettings()
         For I As Integer = 1 To 2
             Try
                 ServiceChannel = ChannelFactory(Of IServiceContract).CreateChannel(IPCBinding, IPCServiceEndpointAddress)
                 ServiceChannel.LoadSettings()
+                DirectCast(ServiceChannel, ICommunicationObject).Close()
             Catch ex As Exception
+                If ServiceChannel IsNot Nothing Then DirectCast(ServiceChannel, ICommunicationObject).Abort()
                 Log(ex.Message, True)
                 Continue For
             End Try
@@ -180,7 +187,9 @@ Public Class BannerSettings
             Try
                 ServiceChannel = ChannelFactory(Of IServiceContract).CreateChannel(IPCBinding, IPCServiceEndpointAddress)
                 ServiceChannel.SettingsAppStarted()
+                DirectCast(ServiceChannel, ICommunicationObject).Close()
             Catch ex As Exception
+                If ServiceChannel IsNot Nothing Then DirectCast(ServiceChannel, ICommunicationObject).Abort()
                 Log(ex.Message, True)
                 Continue For
             End Try
@@ -196,7 +205,9 @@ Public Class BannerSettings
             Try
                 ServiceChannel = ChannelFactory(Of IServiceContract).CreateChannel(IPCBinding, IPCServiceEndpointAddress)
                 ServiceChannel.WorkNow()
+                DirectCast(ServiceChannel, ICommunicationObject).Close()
             Catch ex As Exception
+                If ServiceChannel IsNot Nothing Then DirectCast(ServiceChannel, ICommunicationObject).Abort()
                 Log(ex.Message, True)
                 Continue For
             End Try

@@ -8,10 +8,11 @@ Public Class IPCSettings
     Implements IPCShared.ISettingsContract
 
     ''' <summary>
-    ''' With InstanceContextMode.Single, one IPCSettings object serves every incoming call.
+    ''' With InstanceContextMode.Single, one IPCSettings object serves every incoming call. With
+    ''' no settings window open, the line is dropped.
     ''' </summary>
     Public Function Log(What As String, Alarm As Boolean) Implements IPCShared.ISettingsContract.Log
-        BannerSettings().Log(What, Alarm)
+        BannerSettings()?.Log(What, Alarm)
     End Function
 
     ''' <summary>
