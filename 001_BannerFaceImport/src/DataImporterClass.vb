@@ -432,7 +432,7 @@ Public Class DataImporterClass
 
         Dim Sleep = 500
         Dim blnStalled As Boolean
-        Dim ImporterClassDataImport As New DataImport
+        Dim DummyImport As New DataImport
 
         Do Until StopIt
             Common.QuickSleep(Sleep)
@@ -814,9 +814,9 @@ Public Class DataImporterClass
                             Sleep = 5000
                             Log_("Import stalled, slowing polling to 5 seconds and creating dummy record to try and jumpstart import")
                             Try
-                                CommandImport.CommandText = ConvertImportToSQL(ImporterClassDataImport)
+                                CommandImport.CommandText = ConvertImportToSQL(DummyImport)
                                 CommandImport.ExecuteNonQuery()
-                                CommandImport.CommandText = "delete from DataImportTable where BatchReference = '" & ImporterClassDataImport.GUID.ToString & "'"
+                                CommandImport.CommandText = "delete from DataImportTable where BatchReference = '" & DummyImport.GUID.ToString & "'"
                                 CommandImport.ExecuteNonQuery()
                             Catch ex As Exception
                                 Log_("Error creating dummy record: " & ex.Message)

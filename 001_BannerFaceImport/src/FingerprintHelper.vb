@@ -1,14 +1,14 @@
 Module FingerprintHelper
     Public Function MergeAnsi378Templates(Templates As Byte()()) As Byte()
         Dim TotalLength As Integer
-        Dim HeaderLendgth = 26
+        Dim HeaderLength = 26
         For Each Template As Byte() In Templates
-            TotalLength = TotalLength + (Template.Length - HeaderLendgth)
+            TotalLength = TotalLength + (Template.Length - HeaderLength)
         Next
-        TotalLength = TotalLength + HeaderLendgth
+        TotalLength = TotalLength + HeaderLength
         Dim Result() As Byte
         ReDim Result(0 To TotalLength - 1)
-        Dim MergeLenght As Integer
+        Dim MergeLength As Integer
         Dim TemplateIndex As Integer
         For Each Template As Byte() In Templates
             If TemplateIndex = 0 Then
@@ -17,12 +17,12 @@ Module FingerprintHelper
                 Result(24) = CType(Templates.Length, Byte)
                 '*Total length of the family
                 Array.Copy(EncodeNumber(TotalLength, 2, True), 0, Result, 8, 2)
-                MergeLenght = MergeLenght + Template.Length
+                MergeLength = MergeLength + Template.Length
             Else
                 '  MSN 1-4  Finger index of next finger in the family
-                Template(HeaderLendgth + 1) = CType(TemplateIndex << 4, Byte)
-                Array.Copy(Template, HeaderLendgth, Result, MergeLenght, Template.Length - HeaderLendgth)
-                MergeLenght = MergeLenght + Template.Length - HeaderLendgth
+                Template(HeaderLength + 1) = CType(TemplateIndex << 4, Byte)
+                Array.Copy(Template, HeaderLength, Result, MergeLength, Template.Length - HeaderLength)
+                MergeLength = MergeLength + Template.Length - HeaderLength
             End If
 
             TemplateIndex = TemplateIndex + 1

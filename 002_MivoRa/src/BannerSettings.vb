@@ -58,9 +58,7 @@ Public Class BannerSettings
                 ' The caret is moved to the end before the colour is set, so the colour applies
                 ' only to the appended line.
                 LogRTF.SelectionStart = LogRTF.TextLength
-                Dim color1 As Color = Color.Black
-                If Alarm Then color1 = Color.Red
-                LogRTF.SelectionColor = color1
+                LogRTF.SelectionColor = If(Alarm, Color.Red, Color.Black)
                 LogRTF.AppendText(What & vbNewLine)
                 LogRTF.ScrollToCaret()
 
@@ -281,7 +279,7 @@ Public Class BannerSettings
     ''' Handles FaceImportSettingsButton, which the designer creates hidden along with its status
     ''' label.
     ''' </summary>
-    Private Sub FaceExportSettingsButton_Click(sender As Object, e As EventArgs) Handles FaceImportSettingsButton.Click
+    Private Sub FaceImportSettingsButton_Click(sender As Object, e As EventArgs) Handles FaceImportSettingsButton.Click
         Try
             If RegisterShared.GalderoLicense.HasLicense(Register.GalderoLicense.Codes.BannerFaceImport, Register.GalderoLicense.HasLicenseOptions.Trial, 0) Then
                 Using BannerFaceImport As New Banner_Face_Import.BannerFaceImport
